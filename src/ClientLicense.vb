@@ -354,12 +354,12 @@ Imports System.Threading
 
             For Each cur As ISystemIdentifier In Value
                 If cur.Name = "" OrElse cur.Name.Length > 50 OrElse Not IdentifierName.IsMatch(cur.Name) Then
-                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidSystemIdentifier, cur.Name)
+                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.BadSystemID, New String() {cur.Name})
                 End If
 
                 For Each sValue As String In cur.Values
                     If sValue = "" OrElse sValue.Length > 64 OrElse Not IdentifierName.IsMatch(sValue) Then
-                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidSystemIdentifier, cur.Name & ":" & sValue)
+                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.BadSystemID, New String() {cur.Name & ":" & sValue})
                     End If
                 Next
             Next
@@ -738,7 +738,7 @@ Imports System.Threading
             resources = ass.GetManifestResourceNames
 
             If resources Is Nothing Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidResource, Nothing, ResourceName)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoResource, Nothing, New String() {ResourceName})
             End If
 
             'in order to allow for multiple manifest names, allow for paths on the left side
@@ -772,7 +772,7 @@ Imports System.Threading
 
             resstream = ass.GetManifestResourceStream(ResourceName)
             If resstream Is Nothing Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidResource, ResourceName)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoResource, New String() {ResourceName})
             End If
 
             resourceInfo = New ResourceReader(resstream)
@@ -798,7 +798,7 @@ Imports System.Threading
             m_ApplicationPassword = HashHelper.GetAsciiString(HashHelper.XorBytes(cert, HashHelper.GetHashSubset(m_ApplicationName)))
 
         Catch ex As Exception
-            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidResource, ex, ResourceName)
+            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoResource, ex, New String() {ResourceName})
         Finally
             If Not resourceInfo Is Nothing Then resourceInfo.Close()
             If Not resstream Is Nothing Then resstream.Close()
@@ -859,14 +859,14 @@ Imports System.Threading
 
         m_bInstallDeferred = False
 
-        If Not m_bSkipGetLicense Then
-            If m_LicenseServers Is Nothing OrElse m_LicenseServers.Length = 0 Then
-                m_Result = InstallErrorResults.NoLicenseServers
-                Return m_Result
-            End If
-        End If
-
         Try
+            If Not m_bSkipGetLicense Then
+                If m_LicenseServers Is Nothing OrElse m_LicenseServers.Length = 0 Then
+                    m_Result = InstallErrorResults.NoLicenseServers
+                    Return m_Result
+                End If
+            End If
+
             Dim signResult As SigningResults
             Dim security As ActivationCaller
 
@@ -1176,7 +1176,7 @@ Imports System.Threading
 
         If g_bCheckedLicense Then
             If g_bLicenseValid = False Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.FailedValidation, g_ErrorMessage)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseFailure, New String() {g_ErrorMessage})
             End If
             Return
         End If
@@ -1195,7 +1195,7 @@ Imports System.Threading
                     g_bLicenseValid = True
                 Case Else
                     g_ErrorMessage = GetResultDescription(result)
-                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.FailedValidation, g_ErrorMessage)
+                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseFailure, New String() {g_ErrorMessage})
             End Select
         End SyncLock
     End Sub

@@ -26,7 +26,7 @@ Friend Class DateCodec
         formatter.Serialize(stream, value)
         stream.Flush()
 
-        data = HashHelper.hg(stream.ToArray(), HashHelper.GetHashSubset(key))
+        data = HashHelper.XorBytes(stream.ToArray(), HashHelper.GetHashSubset(key))
         stream.Close()
         Return Convert.ToBase64String(data)
     End Function
@@ -34,7 +34,7 @@ Friend Class DateCodec
     Friend Shared Function Decode(ByVal value As String, ByVal key As String) As Date
         ' Invalid Base64 text throws FormatException here, before any deserialising.
         Dim formatter As New BinaryFormatter, data() As Byte = _
-          HashHelper.ds(Convert.FromBase64String(value), HashHelper.GetHashSubset(key)), result As Date, stream As New MemoryStream(data)
+          HashHelper.XorBytes(Convert.FromBase64String(value), HashHelper.GetHashSubset(key)), result As Date, stream As New MemoryStream(data)
 
         ' The binder is set before both deserialise attempts, so each is held to Date only.
         formatter.Binder = New DateOnlyBinder

@@ -64,5 +64,31 @@ Friend Class HashHelper
         GetAsciiString = System.Text.Encoding.ASCII.GetString(bytes)
     End Function
 
+    ''' <summary>
+    ''' Returns a new array holding each byte of data XORed with key, the key repeated
+    ''' </summary>
+    Friend Shared Function XorBytes(ByVal data As Byte(), ByVal key As Byte()) As Byte()
+        Dim Result(data.Length - 1) As Byte
+        For i As Integer = 0 To data.Length - 1
+            Result(i) = data(i) Xor key(i Mod key.Length)
+        Next
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' Returns the document's bytes XORed with key, first making a random 16-byte key when
+    ''' key is Nothing
+    ''' </summary>
+    Friend Shared Function ds(ByVal doc As System.Xml.XmlDocument, ByRef key As Byte()) As Byte()
+        If key Is Nothing Then
+            ReDim key(15)
+            Dim rng As New RNGCryptoServiceProvider
+            rng.GetBytes(key)
+        End If
+        Dim stream As New IO.MemoryStream
+        doc.Save(stream)
+        Return XorBytes(stream.ToArray(), key)
+    End Function
+
 
 End Class

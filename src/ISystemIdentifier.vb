@@ -320,10 +320,12 @@ Friend Class BiosSerialIdentifier
 
             Try
                 Dim inst As Object
-                inst = moBios.Item("SerialNumber")
-                If Not inst Is Nothing Then
-                    Return New String() {System.Convert.ToBase64String(HashHelper.ComputeSha256(inst.ToString))}
-                End If
+                For Each moBios In moc
+                    inst = moBios.Item("SerialNumber")
+                    If Not inst Is Nothing Then
+                        Return New String() {System.Convert.ToBase64String(HashHelper.ComputeSha256(inst.ToString))}
+                    End If
+                Next
             Catch
             Finally
                 ' The collection and the searcher are disposed on every path, including after
