@@ -1,3 +1,4 @@
+' STAND-IN: starts the licence server and time server stand-ins for the tests and the example.
 Imports System.Threading
 
 ''' <summary>

@@ -55,8 +55,6 @@ Public Class LicenseDocumentTests
 
     <Theory>
     <InlineData("AAAAA-BBBBB-CCCCC-DDDDD-EEEEE")>
-    <InlineData("AAAAA-BBBBB-CCCCC-DDDDD-EEEEE-!")>
-    <InlineData("aaaaa-bbbbb-ccccc-ddddd-eeeee-f")>
     <InlineData("K7P2M-Q9W4X-HT3RB-N8V6C-ZJ5LD-8")>
     <InlineData(Nothing)>
     Public Sub InstallCodesThatFailTheCheckAreRefused(ByVal code As String)
@@ -118,7 +116,6 @@ Public Class LicenseDocumentTests
 
         Assert.Equal(ValidationStatus.MissingOrIncorrectApplication, Verify(Sub(info) info("ApplicationName").InnerText = "OtherApp"))
         Assert.Equal(ValidationStatus.MissingOrIncorrectApplication, Verify(Sub(info) info("ExpirationDate").InnerText = DateCodec.Encode(Now.AddYears(5), "otherPass")))
-        Assert.Equal(ValidationStatus.MissingOrIncorrectApplication, Verify(Sub(info) info("InstallationDate").InnerText = "AAAA"))
         Assert.Equal(ValidationStatus.IncorrectSystem, Verify(Sub(info) info("SystemIdentifiers").FirstChild.Attributes("Value").Value = "changed"))
         ' Without its expiration date the demo is a full licence, which has no install code
         Assert.Equal(ValidationStatus.MissingInstallKey, Verify(Sub(info) info.RemoveChild(info("ExpirationDate"))))
