@@ -114,7 +114,7 @@ Friend Class NetworkAdapterIdentifier
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Declare Ansi Function GetAdaptersInfo Lib "IPHLPAPI.DLL" ( _
-        ByVal pAdapterInfo As Integer, _
+        ByVal pAdapterInfo As IntPtr, _
         ByRef pBufOutLen As Integer) _
         As Integer
 
@@ -162,7 +162,7 @@ Friend Class NetworkAdapterIdentifier
 
 
         ' get the size
-        i = GetAdaptersInfo(0, sizeInfo)
+        i = GetAdaptersInfo(IntPtr.Zero, sizeInfo)
 
         If i = ERROR_BUFFER_OVERFLOW Then
 
@@ -182,7 +182,7 @@ Friend Class NetworkAdapterIdentifier
             al = New ArrayList
 
             ' call again to fill the buffer
-            i = GetAdaptersInfo(pBuffer.ToInt32, sizeInfo)
+            i = GetAdaptersInfo(pBuffer, sizeInfo)
 
             If i = 0 Then
 
@@ -202,9 +202,9 @@ Friend Class NetworkAdapterIdentifier
                         al.Add(strMac)
                     End If
 
-                    pTemp = New IntPtr(m.NextAdapterPointer)
+                    pTemp = m.NextAdapterPointer
 
-                Loop While pTemp.ToInt32 <> 0
+                Loop While pTemp <> IntPtr.Zero
 
             End If
 
@@ -231,13 +231,13 @@ Friend Class NetworkAdapterIdentifier
     ''' IP_ADAPTER_INFO structure to map from an unmanaged code API
     ''' </summary>
     ''' <remarks></remarks>
-    <StructLayout(LayoutKind.Sequential, Pack:=1)> _
+    <StructLayout(LayoutKind.Sequential)> _
     Private Class AdapterInfo
         ''' <summary>
-        ''' With sequential layout and Pack:=1, field order and sizes must match the native
-        ''' IP_ADAPTER_INFO exactly. Any change misplaces every field after it.
+        ''' With sequential layout, field order and sizes must match the native
+        ''' IP_ADAPTER_INFO exactly, pointers as IntPtr. Any change misplaces every field after it.
         ''' </summary>
-        Public NextAdapterPointer As Integer
+        Public NextAdapterPointer As IntPtr
         Public ComboIndex As Integer              ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> _
         Public AdapterName As String              ' unused by us
@@ -252,8 +252,8 @@ Friend Class NetworkAdapterIdentifier
         Public Index As Integer                   ' unused by us
         Public AdapterType As Integer
         Public DhcpEnabled As Integer             ' unused by us
-        Public CurrentIpAddressPointer As Integer ' unused by us
-        Public IpAddressListNext As Integer       ' unused by us
+        Public CurrentIpAddressPointer As IntPtr  ' unused by us
+        Public IpAddressListNext As IntPtr        ' unused by us
         ''' <summary>
         ''' Each address and mask is a fixed 16-character ANSI field, as in the native
         ''' IP_ADDR_STRING.
@@ -263,26 +263,26 @@ Friend Class NetworkAdapterIdentifier
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public IpMask As String                   ' unused by us
         Public IpAddressContext As Integer        ' unused by us
-        Public GatewayListNext As Integer         ' unused by us
+        Public GatewayListNext As IntPtr          ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public GatewayAddress As String           ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public GatewayMask As String              ' unused by us
         Public GatewayContext As Integer          ' unused by us
-        Public DhcpServerNext As Integer          ' unused by us
+        Public DhcpServerNext As IntPtr           ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public DhcpServerAddress As String        ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public DhcpServerMask As String           ' unused by us
         Public DhcpServerContext As Integer       ' unused by us
         Public HaveWins As Integer                ' unused by us
-        Public PrimaryWinsNext As Integer         ' unused by us
+        Public PrimaryWinsNext As IntPtr          ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public PrimaryWinsAddress As String       ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public PrimaryWinsMask As String          ' unused by us
         Public PrimaryWinsContext As Integer      ' unused by us
-        Public SecondaryWinsNext As Integer       ' unused by us
+        Public SecondaryWinsNext As IntPtr        ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
         Public SecondaryWinsAddress As String     ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=16)> _
@@ -370,7 +370,7 @@ Friend Class RootVolumeIdentifier
 
             ' Name buffers and sizes are passed as 0 because only the serial number is needed.
             ' A nonzero result means success.
-            If GetVolumeInformation(strRoot, 0, 0, serNum, 0, 0, 0, 0) <> 0 Then
+            If GetVolumeInformation(strRoot, IntPtr.Zero, 0, serNum, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, 0) <> 0 Then
                 ' Hex writes uppercase with no leading zeros, for example serial 00A1B2C3
                 ' becomes A1B2C3. A negative serial gives all eight digits. Any change to this
                 ' format changes the hash.
@@ -388,12 +388,12 @@ Friend Class RootVolumeIdentifier
     ''' </summary>
     Private Declare Auto Function GetVolumeInformation Lib "kernel32" ( _
       ByVal RootPathName As String, _
-      ByVal VolumeNameBuffer As Integer, _
+      ByVal VolumeNameBuffer As IntPtr, _
       ByVal VolumeNameSize As Integer, _
       ByRef VolumeSerialNumber As Integer, _
-      ByVal MaximumComponentLength As Integer, _
-      ByVal FileSystemFlags As Integer, _
-      ByVal FileSystemNameBuffer As Integer, _
+      ByVal MaximumComponentLength As IntPtr, _
+      ByVal FileSystemFlags As IntPtr, _
+      ByVal FileSystemNameBuffer As IntPtr, _
       ByVal FileSystemNameSize As Integer) As Integer
 
 End Class

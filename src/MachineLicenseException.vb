@@ -50,6 +50,11 @@ Public NotInheritable Class MachineLicenseException
     End Sub
     Protected Sub New(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        m_ExceptionType = CType(info.GetInt32("ExceptionType"), MachineLicenseExceptionTypes)
+    End Sub
+    Public Overrides Sub GetObjectData(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("ExceptionType", CInt(m_ExceptionType))
     End Sub
 
     ''' <summary>

@@ -97,7 +97,7 @@ Public Class SystemMatch
         ByVal CheckAgainst As SystemIdentifierInfo()) As Boolean
 
         'Check to see if the application has registered a specific matching function
-        SyncLock (MatchFunctionTable)
+        SyncLock MatchFunctionTable.SyncRoot
             If MatchFunctionTable.Contains(AppName) Then
                 Dim sm As ISystemMatch = DirectCast(MatchFunctionTable.Item(AppName), ISystemMatch)
                 Return sm.CheckDemoMatch(InstallationFingerprint, CheckAgainst)
