@@ -22,20 +22,20 @@ Friend Class HashHelper
 
 
     Friend Shared Function ComputeSha1(ByVal str As String) As Byte()
-        Dim Md5 As New Security.Cryptography.SHA1Managed()
+        Dim sha1 As New Security.Cryptography.SHA1Managed()
         ' Encoding.ASCII replaces every non-ASCII character with '?'. Strings that differ only
         ' in such characters therefore hash to the same value.
-        Md5.ComputeHash(GetAsciiBytes(str))
+        sha1.ComputeHash(GetAsciiBytes(str))
         ' Hash is read before Clear, which releases the hash object.
-        ComputeSha1 = Md5.Hash
-        Md5.Clear()
+        ComputeSha1 = sha1.Hash
+        sha1.Clear()
     End Function
 
     Friend Shared Function ComputeSha256(ByVal str As String) As Byte()
-        Dim Md5 As New Security.Cryptography.SHA256Managed()
-        Md5.ComputeHash(GetAsciiBytes(str))
-        ComputeSha256 = Md5.Hash
-        Md5.Clear()
+        Dim sha256 As New Security.Cryptography.SHA256Managed()
+        sha256.ComputeHash(GetAsciiBytes(str))
+        ComputeSha256 = sha256.Hash
+        sha256.Clear()
     End Function
 
     Friend Shared Function IsFrenchUi() As Boolean
@@ -79,7 +79,7 @@ Friend Class HashHelper
     ''' Returns the document's bytes XORed with key, first making a random 16-byte key when
     ''' key is Nothing
     ''' </summary>
-    Friend Shared Function ds(ByVal doc As System.Xml.XmlDocument, ByRef key As Byte()) As Byte()
+    Friend Shared Function XorDocument(ByVal doc As System.Xml.XmlDocument, ByRef key As Byte()) As Byte()
         If key Is Nothing Then
             ReDim key(15)
             Dim rng As New RNGCryptoServiceProvider

@@ -43,7 +43,7 @@ Friend Class LicenseKeyVerifier
     Public Shared Function EncryptSymmetricKey(ByVal publicKey As String, ByVal doc As XmlDocument, _
         ByRef symmetricKey As Byte(), ByRef key As Byte()) As Byte()
 
-        Dim docData As Byte() = HashHelper.ds(doc, key)
+        Dim docData As Byte() = HashHelper.XorDocument(doc, key)
         Try
             Dim rsa As New RSACryptoServiceProvider(GetCspParameters())
             rsa.FromXmlString(publicKey)
