@@ -721,7 +721,7 @@ Imports System.Threading
     '----------------------------------------------------------------------------------------------
 
     'Read the license definition from resources
-    Private Sub LoadResource(ByVal ass As Assembly, ByVal ResourceName As String)
+    Private Sub LoadResource(ByVal callingAssembly As Assembly, ByVal ResourceName As String)
         Dim cert() As Byte
         Dim resources() As String
         Dim resourceInfo As ResourceReader
@@ -735,7 +735,7 @@ Imports System.Threading
         Dim resstream As Stream
         Try
             'do the collection manually to allow for case-insensitive matches
-            resources = ass.GetManifestResourceNames
+            resources = callingAssembly.GetManifestResourceNames
 
             If resources Is Nothing Then
                 Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoResource, Nothing, New String() {ResourceName})
@@ -770,7 +770,7 @@ Imports System.Threading
                 End If
             Next
 
-            resstream = ass.GetManifestResourceStream(ResourceName)
+            resstream = callingAssembly.GetManifestResourceStream(ResourceName)
             If resstream Is Nothing Then
                 Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoResource, New String() {ResourceName})
             End If
@@ -868,9 +868,9 @@ Imports System.Threading
             End If
 
             Dim signResult As SigningResults
-            Dim security As ActivationCaller
+            Dim activationClient As ActivationCaller
 
-            Dim servers As String
+            Dim server As String
             Dim server_result As Boolean
 
             Try
@@ -890,14 +890,14 @@ Imports System.Threading
                 Return InstallErrorResults.DeferServerError
             End If
 
-            security = New ActivationCaller
-            security.Timeout = m_timeout
+            activationClient = New ActivationCaller
+            activationClient.Timeout = m_timeout
 
-            security.AllowAutoRedirect = True
-            For Each servers In m_LicenseServers
-                security.Url = servers
+            activationClient.AllowAutoRedirect = True
+            For Each server In m_LicenseServers
+                activationClient.Url = server
                 Try
-                    liccert = security.Activate(m_ApplicationName, encryptedcert, encryptedServerHash, signResult)
+                    liccert = activationClient.Activate(m_ApplicationName, encryptedcert, encryptedServerHash, signResult)
                     If Not liccert Is Nothing Then
                         'decode the returned certificate with the symmetric key
                         liccert = HashHelper.XorBytes(liccert, symmetricKey)
@@ -1011,8 +1011,8 @@ Imports System.Threading
     ''' <returns>An internet date (UTC), or Nothing when the attempt fails</returns>
     Public Function GetInternetTime(Optional ByVal WaitTime As Integer = 150) As Date
         Try
-            Dim bcheck As NetworkTimeClient = New NetworkTimeClient
-            Return bcheck.GetNetworkTime(WaitTime)
+            Dim timeClient As NetworkTimeClient = New NetworkTimeClient
+            Return timeClient.GetNetworkTime(WaitTime)
         Catch e As System.Exception
             Return Nothing
         End Try
@@ -1068,7 +1068,7 @@ Imports System.Threading
 
             ' Create the streams used for decryption. 
             Dim msDecrypt As New IO.MemoryStream(data)
-            Dim m_length As Integer = data.Length
+            Dim dataLength As Integer = data.Length
 
             stream = New CryptoStream(msDecrypt, transform, CryptoStreamMode.Read)
 
@@ -1080,12 +1080,12 @@ Imports System.Threading
 
             'Since the output can contain a null character that results in an incorrect read
             'read all the bytes directly, except the padding.
-            If m_length > (rijndael.BlockSize \ 8) Then
+            If dataLength > (rijndael.BlockSize \ 8) Then
                 'We have a good amount of data to read directly
-                m_length -= (rijndael.BlockSize \ 8)
-                Dim readbytes(m_length) As Byte
-                stream.Read(readbytes, 0, m_length)
-                memory.Write(readbytes, 0, m_length)
+                dataLength -= (rijndael.BlockSize \ 8)
+                Dim readbytes(dataLength) As Byte
+                stream.Read(readbytes, 0, dataLength)
+                memory.Write(readbytes, 0, dataLength)
             End If
 
             'The rest, do a normal read operation
@@ -1106,7 +1106,7 @@ Imports System.Threading
         Return decrypted
     End Function
 
-    Private Function XORSHA1(ByVal str As String) As Byte()
+    Private Function ComputeSha1(ByVal str As String) As Byte()
         Dim hash As Byte()
         Dim sha1 As SHA1Managed = New SHA1Managed
         sha1.ComputeHash(GetBytes(str))
@@ -1117,24 +1117,23 @@ Imports System.Threading
 
     'Decrypts server data with Rijndael, using a key derived from the SHA1 hash of encryptkey.
     Public Function GetEncryptedServerData(ByVal encryptkey As String, ByVal iv As Byte(), ByVal data As String) As String
-        Dim rijndaelIV(15) As Byte
+        Dim rijndaelKey(15) As Byte
         Dim utf As UnicodeEncoding = New UnicodeEncoding
         Dim clear As Byte()
         Dim rijndaelencrypted As Byte()
 
         Try
-            Dim xorhash() As Byte = XORSHA1(encryptkey)
-            Array.Copy(xorhash, 2, rijndaelIV, 0, 16)
+            Dim keyHash() As Byte = ComputeSha1(encryptkey)
+            Array.Copy(keyHash, 2, rijndaelKey, 0, 16)
 
             '1. Decrypt using Rijndael
             Dim encrypted As Byte() = Convert.FromBase64String(data)
 
             Dim strEncrypted As String = New String(utf.GetChars(encrypted))
             rijndaelencrypted = Convert.FromBase64String(strEncrypted)
-            clear = RijndaelDecrypt(rijndaelencrypted, rijndaelIV, iv)
+            clear = RijndaelDecrypt(rijndaelencrypted, rijndaelKey, iv)
             If clear Is Nothing Then Return Nothing
-            Dim str As String = GetString(clear)
-            Return str
+            Return GetString(clear)
         Catch e As System.Exception
             Return Nothing
         End Try
@@ -1142,19 +1141,18 @@ Imports System.Threading
 
     'Option to send data to the licensing servers
     Public Function EncryptServerData(ByVal encryptkey As String, ByVal iv As Byte(), ByVal serverdatastring As String) As Byte()
-        Dim rijndaelIV(15) As Byte
-        Dim utf As UnicodeEncoding = New UnicodeEncoding
+        Dim rijndaelKey(15) As Byte
         Dim serverinfo() As Byte
         Dim encrypted() As Byte
         Dim textCrypt As String
 
         Try
-            Dim xorhash() As Byte = XORSHA1(encryptkey)
-            Array.Copy(xorhash, 2, rijndaelIV, 0, 16)
+            Dim keyHash() As Byte = ComputeSha1(encryptkey)
+            Array.Copy(keyHash, 2, rijndaelKey, 0, 16)
 
             '1. Encrypt using Rijndael
             Dim clear() As Byte = GetBytes(serverdatastring)
-            encrypted = RijndaelEncrypt(clear, rijndaelIV, iv)
+            encrypted = RijndaelEncrypt(clear, rijndaelKey, iv)
             If encrypted Is Nothing Then Return Nothing
             textCrypt = Convert.ToBase64String(encrypted)
 
