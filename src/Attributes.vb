@@ -31,8 +31,8 @@ Friend Class ObfuscateBlockAttribute
     ''' <summary>
     ''' Several blocks are allowed per assembly. The ID passed in is what tells them apart.
     ''' </summary>
-    Private prsbID As String
+    Private m_ID As String
     Public Sub New(ByVal strID As String)
-        prsbID = strID
+        m_ID = strID
     End Sub
 End Class

@@ -62,11 +62,11 @@ Friend Class CallerAssemblyLocator
                 If strPath <> "" Then
                     ' Uri needs an absolute path or URI, and LocalPath turns a file URI back
                     ' into a plain path. A relative or malformed value throws here.
-                    Dim fileThing As New Uri(strPath)
+                    Dim fileUri As New Uri(strPath)
                     ' The assembly file is wrapped as a DirectoryInfo so that Parent gives its
                     ' folder. For example, C:\App\bin\App.exe with name Lic gives
                     ' C:\App\bin\Lic.dlsc.
-                    Dim resultPath As New DirectoryInfo(fileThing.LocalPath)
+                    Dim resultPath As New DirectoryInfo(fileUri.LocalPath)
                     ' the license file sits in the folder of the assembly
                     Dim filePathInfo As New FileInfo(resultPath.Parent.FullName + "\" + LicenseName + ".dlsc")
                     If File.Exists(filePathInfo.FullName) Then
@@ -96,8 +96,8 @@ Friend Class CallerAssemblyLocator
             Try
                 Dim filePathInfo As FileInfo
                 Dim resultPath As DirectoryInfo
-                Dim fileThing As New Uri(objMyAssembly.CodeBase)
-                resultPath = New DirectoryInfo(fileThing.LocalPath)
+                Dim fileUri As New Uri(objMyAssembly.CodeBase)
+                resultPath = New DirectoryInfo(fileUri.LocalPath)
                 filePathInfo = New FileInfo(resultPath.Parent.FullName + "\" + LicenseName + ".dlsc")
                 If File.Exists(filePathInfo.FullName) Then
                     Return filePathInfo.FullName
@@ -113,8 +113,8 @@ Friend Class CallerAssemblyLocator
         Try
             Dim filePathInfo As FileInfo
             Dim resultPath As DirectoryInfo
-            Dim fileThing As New Uri(strPath)
-            resultPath = New DirectoryInfo(fileThing.LocalPath)
+            Dim fileUri As New Uri(strPath)
+            resultPath = New DirectoryInfo(fileUri.LocalPath)
             filePathInfo = New FileInfo(resultPath.Parent.FullName + "\" + LicenseName + ".dlsc")
             ' This path is returned without checking that the file exists. Callers must handle
             ' a missing file themselves.

@@ -389,7 +389,7 @@ Public Class CodeEntryControl
     End Sub
 
 
-    Private Sub GetTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Entry6.TextChanged, Entry5.TextChanged, _
+    Private Sub Entry_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Entry6.TextChanged, Entry5.TextChanged, _
         Entry4.TextChanged, Entry3.TextChanged, Entry2.TextChanged, Entry1.TextChanged
         GetInstallCodeFromText()
     End Sub

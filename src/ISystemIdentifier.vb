@@ -176,7 +176,7 @@ Friend Class NetworkAdapterIdentifier
 
             ' need to zero out the buffer:
             For idx = 0 To sizeInfo - 1
-                Marshal.WriteByte(pBuffer, idx, CByte(0))
+                Marshal.WriteByte(pBuffer, idx, 0)
             Next
 
             al = New ArrayList
@@ -239,7 +239,7 @@ Friend Class NetworkAdapterIdentifier
         ''' </summary>
         Public NextAdapterPointer As IntPtr
         Public ComboIndex As Integer              ' unused by us
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> _
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=MAX_ADAPTER_NAME_LENGTH + 4)> _
         Public AdapterName As String              ' unused by us
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=MAX_ADAPTER_DESCRIPTION_SIZE + 4)> _
         Public Description As String              ' this is the name of the card

@@ -119,9 +119,7 @@ Public NotInheritable Class MachineLicenseException
         Try
             SyncLock m_SyncRoot
                 If m_ResourceManager Is Nothing Then
-                    Dim build As String
-                    build = GetType(MachineLicenseException).Namespace & ".Errors"
-                    m_ResourceManager = New ResourceManager(build, GetType(MachineLicenseException).Assembly)
+                    m_ResourceManager = New ResourceManager(GetType(MachineLicenseException).Namespace & ".Errors", GetType(MachineLicenseException).Assembly)
                 End If
                 s = m_ResourceManager.GetString(ExceptionName, Nothing)
                 If s Is Nothing Then
