@@ -1106,15 +1106,6 @@ Imports System.Threading
         Return decrypted
     End Function
 
-    Private Function ComputeSha1(ByVal str As String) As Byte()
-        Dim hash As Byte()
-        Dim sha1 As SHA1Managed = New SHA1Managed
-        sha1.ComputeHash(GetBytes(str))
-        hash = sha1.Hash
-        sha1.Clear()
-        Return hash
-    End Function
-
     'Decrypts server data with Rijndael, using a key derived from the SHA1 hash of encryptkey.
     Public Function GetEncryptedServerData(ByVal encryptkey As String, ByVal iv As Byte(), ByVal data As String) As String
         Dim rijndaelKey(15) As Byte
@@ -1123,7 +1114,7 @@ Imports System.Threading
         Dim rijndaelencrypted As Byte()
 
         Try
-            Dim keyHash() As Byte = ComputeSha1(encryptkey)
+            Dim keyHash() As Byte = HashHelper.ComputeSha1(encryptkey)
             Array.Copy(keyHash, 2, rijndaelKey, 0, 16)
 
             '1. Decrypt using Rijndael
@@ -1147,7 +1138,7 @@ Imports System.Threading
         Dim textCrypt As String
 
         Try
-            Dim keyHash() As Byte = ComputeSha1(encryptkey)
+            Dim keyHash() As Byte = HashHelper.ComputeSha1(encryptkey)
             Array.Copy(keyHash, 2, rijndaelKey, 0, 16)
 
             '1. Encrypt using Rijndael
